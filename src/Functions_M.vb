@@ -499,7 +499,7 @@ Module Functions_M
         listDirShould.Add(pathШаблоны)
         listDirShould.Add(pathАрхивыДляПересылки)
 
-        For Each dir In listDirShould
+        For Each dir As String In listDirShould
             If Not Directory.Exists(dir) Then
                 Return String.Format("В папке с программой нет папки {0}! Программа не может корректно работать без нее.", dir)
             End If
