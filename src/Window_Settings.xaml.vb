@@ -33,9 +33,9 @@ Public Class Window_Settings
                 CmbLesn.SelectedIndex = 0
 
                 If ds.Tables.Contains("Словарь_УчастковыхЛесничествВсе") Then
-                    CmbLesn.DataContext = ds.Tables("Словарь_УчастковыхЛесничествВсе").DefaultView
+                    CmbUchLesn.DataContext = ds.Tables("Словарь_УчастковыхЛесничествВсе").DefaultView
                 End If
-                CmbLesn.SelectedIndex = 0
+                CmbUchLesn.SelectedIndex = 0
 
             End If
         Catch ex As Exception

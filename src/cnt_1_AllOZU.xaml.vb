@@ -45,6 +45,8 @@ Public Class cnt_1_AllOZU
             ' and leaves the combo box empty.
             dt = ds.Tables("Словарь_Лесничеств").Select(String.Format(e, codeSubj, codeLesn)).CopyToDataTable
             cmbLes.DataContext = dt.DefaultView
+            ' Removes the ОЗУ left without any location; updateData closes the connection it leaves.
+            m_УдалитьПустышки()
             ' Selecting the first item raises SelectionChanged, which loads the grid for that
             ' district.
             cmbLes.SelectedIndex = 0

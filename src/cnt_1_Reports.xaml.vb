@@ -1,8 +1,8 @@
 Public Class cnt_1_Reports
 
     Private Sub Button1_Click(sender As Object, e As Windows.RoutedEventArgs) Handles Button1.Click
-        ' The Tag value (1 to 3) selects the report. A non-empty result is treated as error text
-        ' and shown to the user.
+        ' The Tag value (0 to 2) selects the folder to open. A non-empty result is treated as error
+        ' text and shown to the user.
         Dim s As String = n_OpenFolder(sender.Tag)
         If s <> "" Then MsgBox(s, MsgBoxStyle.Exclamation, "Ошибки")
     End Sub
