@@ -313,7 +313,7 @@ Module Functions_M
             com.CommandText = String.Format("DELETE * FROM Данные_6ГЛР_1_ОЗУ WHERE Not (КодСубъектаРФ=?{0})", IIf(codeLesn <> "*", " AND КодЛесничества=?", ""))
             cntFile = com.ExecuteNonQuery
 
-            If nameUcLn <> "Bсе" Then
+            If nameUcLn <> "Все" Then
                 com.Parameters.Clear()
                 com.Parameters.AddWithValue("@НаименованиеУчЛесничества", nameUcLn)
                 com.CommandText = "DELETE * FROM Данные_6ГЛР_3_Местоположение WHERE НаименованиеУчЛесничества <> ?;"

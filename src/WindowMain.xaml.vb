@@ -39,9 +39,9 @@ Partial Public Class WindowMain
             loginYear.Text = Settings.codeYear + " год"
             loginSub.Text = Settings.nameSubj.ToUpper
             ' With code "*" the forestry line stays empty. The local forestry line stays empty
-            ' only when the name equals "Bсе" exactly.
+            ' only when the name equals "Все" exactly.
             loginLes.Text = IIf(Settings.codeLesn <> "*", Settings.nameLesn + " лесничество", "")
-            loginUcLes.Text = IIf(Settings.nameUcLn <> "Bсе", Settings.nameUcLn + " уч.лесничество", "")
+            loginUcLes.Text = IIf(Settings.nameUcLn <> "Все", Settings.nameUcLn + " уч.лесничество", "")
             Me.Title = (Settings.appTitle + " " + Settings.appVersison)
             ' Setting IsChecked does not raise Click, so the view is set explicitly below.
             radbut_All.IsChecked = True
@@ -71,7 +71,7 @@ Partial Public Class WindowMain
         loginYear.Text = Settings.codeYear + " год"
         loginSub.Text = Settings.nameSubj.ToUpper
         loginLes.Text = IIf(Settings.codeLesn <> "*", Settings.nameLesn + " лесничество", "")
-        loginUcLes.Text = IIf(Settings.nameUcLn <> "Bсе", Settings.nameUcLn + " уч.лесничество", "")
+        loginUcLes.Text = IIf(Settings.nameUcLn <> "Все", Settings.nameUcLn + " уч.лесничество", "")
         radbut_All.IsChecked = True
         newcnt = New cnt_1_AllOZU(Me)
         contentCntl.Content = newcnt

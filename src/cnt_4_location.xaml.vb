@@ -74,11 +74,11 @@ Partial Public Class cnt_4_Location
 
             cmbUroch.DataContext = dt.DefaultView
 
-            ' For a new record the district forestry comes from nameUcLn unless that is "Bсе" or
+            ' For a new record the district forestry comes from nameUcLn unless that is "Все" or
             ' empty, in which case the first entry is used. An edited record shows its stored
             ' name.
             If nameUch = "" Then
-                If nameUcLn <> "Bсе" And nameUcLn <> "" Then
+                If nameUcLn <> "Все" And nameUcLn <> "" Then
                     cmbUroch.SelectedValue = nameUcLn
                 Else
                     cmbUroch.SelectedIndex = 0
@@ -88,7 +88,7 @@ Partial Public Class cnt_4_Location
             End If
 
             ' When the list is filtered to one district forestry, the choice is locked to it.
-            If nameUcLn <> "Bсе" And nameUcLn <> "" Then cmbUroch.IsEnabled = False
+            If nameUcLn <> "Все" And nameUcLn <> "" Then cmbUroch.IsEnabled = False
 
             Me.DataContext = mLoc
 
