@@ -11,7 +11,8 @@ Module L_Reports
     Sub L_6_ГЛР_суб(ByVal mySub As String)
         ' Report for one subject; mySub is its code, not its name. Rows are a bold forestry
         ' heading, one row per ОЗУ with its area, a bold forestry total, and a bold subject total
-        ' at the end. An exception ends the report without a message.
+        ' at the end. An exception is shown and ends the report.
+        Dim myV As New Выполнение
         Try
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
             Dim myOleCmd As New OleDbCommand
@@ -25,7 +26,6 @@ Module L_Reports
             Dim chast_name_L As String = ""
             Dim reader, reader1, reader2 As OleDbDataReader
 
-            Dim myV As New Выполнение
             Dim PathAndFileNameOrigin3 As String 'начальное местоположение и имя файла
             PathAndFileNameOrigin3 = IO.Directory.GetCurrentDirectory
             Dim kolAA As Integer = 0
@@ -130,14 +130,14 @@ Module L_Reports
 
                 ' The forestry total goes on the row right after its last ОЗУ row.
                 Settings.myWS.cells(ЧислоЗУ, 2).value = "Итого по лесничеству"
-                osl = "SELECT Sum(Данные_6ГЛР_3_Местоположение.Площадь) AS [Sum-Площадь] " & " FROM Данные_6ГЛР_3_Местоположение " & " HAVING(((Данные_6ГЛР_3_Местоположение.КодЛесничества) = " & "'" & SqlText(reader(0)) & "') AND ((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
+                osl = "SELECT Sum(Данные_6ГЛР_3_Местоположение.Площадь) AS [Sum-Площадь] " & " FROM Данные_6ГЛР_3_Местоположение " & " WHERE(((Данные_6ГЛР_3_Местоположение.КодЛесничества) = " & "'" & SqlText(reader(0)) & "') AND ((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
                 CFRXLOut(Settings.myWS, osl, ЧислоЗУ, 8)
                 L_program.СтрокаЖирно(Settings.myWS, ЧислоЗУ, 1, 8)
                 ЧислоЗУ = ЧислоЗУ + 1
             End While
             reader.Close()
             Settings.myWS.cells(ЧислоЗУ, 2).value = "Итого по субъекту"
-            osl = "SELECT Sum(Данные_6ГЛР_3_Местоположение.Площадь) AS [Sum-Площадь] " & " FROM Данные_6ГЛР_3_Местоположение " & " HAVING(((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
+            osl = "SELECT Sum(Данные_6ГЛР_3_Местоположение.Площадь) AS [Sum-Площадь] " & " FROM Данные_6ГЛР_3_Местоположение " & " WHERE(((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
             CFRXLOut(Settings.myWS, osl, ЧислоЗУ, 8)
             L_program.СтрокаЖирно(Settings.myWS, ЧислоЗУ, 1, 8)
             ' The folder is Year_Month_Day without zero padding, so month 3 and day 7 give "_3_7".
@@ -164,6 +164,10 @@ Module L_Reports
             KillKillEXCEL()
             Settings.connect.Close()
         Catch ex As Exception
+            Settings.connect.Close()
+            myV.Close()
+            MsgBox(ex.Message)
+            KillKillEXCEL()
         End Try
     End Sub
     ''' <summary>
@@ -351,6 +355,9 @@ Module L_Reports
             Settings.connect.Close()
             MsgBox("Файл сохранён в папку " & IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & DateAndTime.Year(Now) & "_" & DateAndTime.Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
+            Settings.connect.Close()
+            MsgBox(ex.Message)
+            KillKillEXCEL()
         End Try
     End Sub
     'ФОРМИРОВАНИЕ ФАЙЛА ОШИБОК НАУМЕЕНОВАНИЯ ЛЕСНИЧЕСТВ В РАЗРЕЗЕ СУБЪЕКТОВ РФ
@@ -365,12 +372,11 @@ Module L_Reports
             Dim myCmd As New OleDb.OleDbCommand(kodOZuTekush, bd)
             Dim myReader As OleDbDataReader = myCmd.ExecuteReader
 
-            ' When the log exists, every running Notepad process is killed, not only one that
-            ' shows the log.
+            ' When the log exists, a Notepad process whose window title names the log is killed.
             If IO.File.Exists(Settings.fileErrors) Then
                 For Each mP As Process In Process.GetProcessesByName(
                     "notepad")
-                    mP.Kill()
+                    If mP.MainWindowTitle.Contains(IO.Path.GetFileNameWithoutExtension(Settings.fileErrors)) Then mP.Kill()
                 Next
             End If
 
@@ -447,6 +453,7 @@ Module L_Reports
         ' Forestry report. A myLesn of "*" writes one workbook per forestry of subject mySub; any
         ' other value is a forestry code and writes one workbook. Plots are listed per ОЗУ,
         ' numbered from 1 within each ОЗУ, with a bold total per ОЗУ and per forestry.
+        Dim myV As New Выполнение
         Try
             Dim Строка As Integer
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
@@ -461,7 +468,6 @@ Module L_Reports
             Dim reader, reader1, reader2 As OleDbDataReader
 
 
-            Dim myV As New Выполнение
             Dim PathAndFileNameOrigin3 As String 'начальное местоположение и имя файла
             PathAndFileNameOrigin3 = IO.Directory.GetCurrentDirectory
             chast_name_3 = PathAndFileNameOrigin3 & "\" & "Шаблоны\" & Settings.Shablon_GLR_lesn
@@ -553,9 +559,9 @@ Module L_Reports
                     myOleCmd = New OleDbCommand(osl, Settings.connect)
                     reader1 = myOleCmd.ExecuteReader
                     While reader1.Read = True
-                        ' Val sorts Квартал numerically, so "9" comes before "10"; the
-                        ' single-forestry query below sorts it as text. A value of 'нет' in
-                        ' Урочище prints and sorts as blank.
+                        ' Val sorts Квартал numerically, so "9" comes before "10", as in the
+                        ' single-forestry query below. A value of 'нет' in Урочище prints and
+                        ' sorts as blank.
                         osl = "SELECT " & "Сп_КатегорииЗемель.НаименованиеКЗ, Сл_ОЗУ.НаименованиеОЗУ, Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]) AS В1, Val(Данные_6ГЛР_3_Местоположение.Квартал) as d0, Данные_6ГЛР_3_Местоположение.[Выделы], Данные_6ГЛР_3_Местоположение.Площадь " & " FROM (Данные_6ГЛР_3_Местоположение INNER JOIN Сп_КатегорииЗемель ON Данные_6ГЛР_3_Местоположение.КодКЗ = Сп_КатегорииЗемель.КодКЗ) INNER JOIN Сл_ОЗУ ON Данные_6ГЛР_3_Местоположение.КодОЗУ = Сл_ОЗУ.КодОЗУ " & " WHERE(((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ) = '" & SqlText(mySub) & "') And ((Данные_6ГЛР_3_Местоположение.КодЛесничества) = '" & SqlText(myLesn) & "') And ((Данные_6ГЛР_3_Местоположение.КодОЗУ) = '" & SqlText(reader1(0)) & "')) " & " ORDER BY Сп_КатегорииЗемель.КодСорт,  Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]), Val(Данные_6ГЛР_3_Местоположение.Квартал), Данные_6ГЛР_3_Местоположение.[Выделы] ;"
                         '*****ВСТАВИТЬ КОД ЗАПОЛНЕНИЯ СТРОКИ
                         CFRXLOut(Settings.myWS, osl, ЧислоЗУ, 2)
@@ -657,8 +663,8 @@ Module L_Reports
                 myOleCmd = New OleDbCommand(osl, Settings.connect)
                 reader1 = myOleCmd.ExecuteReader
                 While reader1.Read = True
-                    ' Квартал sorts as text here, so "10" comes before "9".
-                    osl = "SELECT " & "Сп_КатегорииЗемель.НаименованиеКЗ, Сл_ОЗУ.НаименованиеОЗУ, Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]) AS В1, Данные_6ГЛР_3_Местоположение.Квартал, Данные_6ГЛР_3_Местоположение.Выделы, Данные_6ГЛР_3_Местоположение.Площадь " & " FROM (Данные_6ГЛР_3_Местоположение INNER JOIN Сп_КатегорииЗемель ON Данные_6ГЛР_3_Местоположение.КодКЗ = Сп_КатегорииЗемель.КодКЗ) INNER JOIN Сл_ОЗУ ON Данные_6ГЛР_3_Местоположение.КодОЗУ = Сл_ОЗУ.КодОЗУ " & " WHERE(((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ) = '" & SqlText(mySub) & "') And ((Данные_6ГЛР_3_Местоположение.КодЛесничества) = '" & SqlText(myLesn) & "') And ((Данные_6ГЛР_3_Местоположение.КодОЗУ) = '" & SqlText(reader1(0)) & "')) " & " ORDER BY Сп_КатегорииЗемель.КодСорт,  Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]), Данные_6ГЛР_3_Местоположение.Квартал, Данные_6ГЛР_3_Местоположение.Выделы;"
+                    ' Квартал prints as text here and sorts by Val, so "9" comes before "10".
+                    osl = "SELECT " & "Сп_КатегорииЗемель.НаименованиеКЗ, Сл_ОЗУ.НаименованиеОЗУ, Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]) AS В1, Данные_6ГЛР_3_Местоположение.Квартал, Данные_6ГЛР_3_Местоположение.Выделы, Данные_6ГЛР_3_Местоположение.Площадь " & " FROM (Данные_6ГЛР_3_Местоположение INNER JOIN Сп_КатегорииЗемель ON Данные_6ГЛР_3_Местоположение.КодКЗ = Сп_КатегорииЗемель.КодКЗ) INNER JOIN Сл_ОЗУ ON Данные_6ГЛР_3_Местоположение.КодОЗУ = Сл_ОЗУ.КодОЗУ " & " WHERE(((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ) = '" & SqlText(mySub) & "') And ((Данные_6ГЛР_3_Местоположение.КодЛесничества) = '" & SqlText(myLesn) & "') And ((Данные_6ГЛР_3_Местоположение.КодОЗУ) = '" & SqlText(reader1(0)) & "')) " & " ORDER BY Сп_КатегорииЗемель.КодСорт,  Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, IIf([Урочище]='нет','',[Урочище]), Val(Данные_6ГЛР_3_Местоположение.Квартал), Данные_6ГЛР_3_Местоположение.Выделы;"
                     '*****ВСТАВИТЬ КОД ЗАПОЛНЕНИЯ СТРОКИ
                     CFRXLOut(Settings.myWS, osl, ЧислоЗУ, 2)
 
@@ -705,6 +711,7 @@ Module L_Reports
             MsgBox("Файлы сохранены в папку " & IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & DateAndTime.Year(Now) & "_" & DateAndTime.Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             Settings.connect.Close()
+            myV.Close()
             MsgBox(ex.Message)
             KillKillEXCEL()
         End Try
