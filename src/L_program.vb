@@ -24,6 +24,7 @@ Module L_program
             Get_Column = col_
 
         Catch ex As Exception
+            connect.Close()
             MsgBox(ex.Message)
         End Try
 
@@ -135,7 +136,7 @@ Module L_program
 
         Catch ex As Exception
             CFRXLOut = False
-            cn_adodb.Close()
+            If cn_adodb.State <> 0 Then cn_adodb.Close()
             MsgBox(ex.Message)
         End Try
     End Function
@@ -368,9 +369,10 @@ Module L_program
             End While
 
             rdr_1.Close()
-            connect.Close()
+            conn1.Close()
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 End Module

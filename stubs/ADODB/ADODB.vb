@@ -16,6 +16,12 @@ Public Class Connection
     Public Sub Close()
         If oleDbConnection IsNot Nothing Then oleDbConnection.Close()
     End Sub
+
+    Public ReadOnly Property State As Integer
+        Get
+            Return If(oleDbConnection IsNot Nothing AndAlso oleDbConnection.State = ConnectionState.Open, 1, 0)
+        End Get
+    End Property
 End Class
 
 Public Class Recordset
