@@ -79,6 +79,8 @@ Module Functions_M
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Error")
             Return False
+        Finally
+            connect.Close()
         End Try
     End Function
 
@@ -93,10 +95,10 @@ Module Functions_M
 
     Sub m_УдалитьПустышки()
         Try
-            Dim cntDel As Int16 = 0
+            Dim cntDel As Integer = 0
             If Not connect.State = ConnectionState.Open Then connect.Open()
             ' Deletes ОЗУ rows that have no Местоположение row with the same subject, district and
-            ' ОЗУ code. Errors are swallowed, so a failed delete goes unnoticed.
+            ' ОЗУ code. A failed delete is shown.
             Dim sqlSt As String = "DELETE  DD.* FROM Данные_6ГЛР_1_ОЗУ As DD WHERE КодСубъектаРФ  " & _
                                         "IN (SELECT КодСубъектаРФ FROM (SELECT D6O.* FROM Данные_6ГЛР_1_ОЗУ AS D6O LEFT JOIN Данные_6ГЛР_3_Местоположение AS D6M " & _
                                         "ON D6O.КодСубъектаРФ = D6M.КодСубъектаРФ AND D6O.КодЛесничества = D6M.КодЛесничества AND D6O.КодОЗУ = D6M.КодОЗУ " & _
@@ -105,7 +107,7 @@ Module Functions_M
             cntDel = comGlobal.ExecuteNonQuery
             Console.WriteLine("Удалено пустых строк: " + cntDel.ToString)
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         End Try
     End Sub
 
@@ -145,7 +147,7 @@ Module Functions_M
             MsgBox("Ошибка при создании транспортного файла!" + Chr(13) + Chr(10) + ex.Message, _
                    MsgBoxStyle.Exclamation, "Ошибка")
         Finally
-            Mouse.OverrideCursor = Cursors.Arrow
+            Mouse.OverrideCursor = Nothing
         End Try
     End Sub
 

@@ -91,7 +91,7 @@ Partial Public Class WindowMain
         Mouse.OverrideCursor = Cursors.Wait
         '   отменить Чекед Вью
         radbut_View.IsChecked = False
-        Mouse.OverrideCursor = Cursors.Arrow
+        Mouse.OverrideCursor = Nothing
     End Sub
 
     'Кнопка Просмотр Охраняемых Лесов
@@ -116,14 +116,14 @@ Partial Public Class WindowMain
         ' Runs for every forestry code, "*" included, after any subject-level report above.
         L_Reports.L_6_ГЛР_лесн(Settings.codeSubj, Settings.codeLesn)
 
-        Mouse.OverrideCursor = Cursors.Arrow
+        Mouse.OverrideCursor = Nothing
     End Sub
 
     Private Sub onControl(sender As Object, e As RoutedEventArgs)
         Mouse.OverrideCursor = Cursors.Wait
         ' Does nothing unless the forestry code is "*".
         If Settings.codeLesn = "*" Then L_Reports.L_6_ГЛР_ПрПериод(Settings.codeSubj)
-        Mouse.OverrideCursor = Cursors.Arrow
+        Mouse.OverrideCursor = Nothing
     End Sub
 
     Private Sub onExport(sender As Object, e As RoutedEventArgs)

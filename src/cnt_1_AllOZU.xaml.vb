@@ -175,7 +175,7 @@ Public Class cnt_1_AllOZU
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Error")
         Finally
-            Mouse.OverrideCursor = System.Windows.Input.Cursors.Arrow
+            Mouse.OverrideCursor = Nothing
         End Try
     End Sub
 

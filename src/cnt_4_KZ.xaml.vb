@@ -44,7 +44,7 @@ Public Class cnt_4_KZ
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Error")
         Finally
-            Mouse.OverrideCursor = Cursors.Arrow
+            Mouse.OverrideCursor = Nothing
         End Try
     End Sub
 
