@@ -25,14 +25,14 @@ Public Class Window_Settings
                     CmbSubj.DataContext = ds.Tables("Словарь_СубъектовРФ").DefaultView
                 End If
                 ' Setting the index raises CmbSubj_SelectionChanged, which filters forestries and
-                ' then sub-forestries.
+                ' then sub-forestries. The full lists below are bound only where it bound none.
                 CmbSubj.SelectedIndex = 0
-                If ds.Tables.Contains("Словарь_ЛесничествВсе") Then
+                If ds.Tables.Contains("Словарь_ЛесничествВсе") And CmbLesn.DataContext Is Nothing Then
                     CmbLesn.DataContext = ds.Tables("Словарь_ЛесничествВсе").DefaultView
                 End If
                 CmbLesn.SelectedIndex = 0
 
-                If ds.Tables.Contains("Словарь_УчастковыхЛесничествВсе") Then
+                If ds.Tables.Contains("Словарь_УчастковыхЛесничествВсе") And CmbUchLesn.DataContext Is Nothing Then
                     CmbUchLesn.DataContext = ds.Tables("Словарь_УчастковыхЛесничествВсе").DefaultView
                 End If
                 CmbUchLesn.SelectedIndex = 0

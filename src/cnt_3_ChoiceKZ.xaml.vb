@@ -73,8 +73,9 @@ Public Class cnt_3_ChoiceKZ
 
 
         ' Column 0 is КодКЗ and column 1 is НаименованиеКЗ, in the order strQuery selects them.
-        Dim tmpCodeKZ As String = cmbKZ.SelectedItem(0).ToString
-        Dim tmpNameKZ As String = cmbKZ.SelectedItem(1).ToString
+        ' With no category left in the combo both stay Nothing.
+        Dim tmpCodeKZ As String = cmbKZ.SelectedItem?(0).ToString
+        Dim tmpNameKZ As String = cmbKZ.SelectedItem?(1).ToString
 
 
         Try
