@@ -185,7 +185,7 @@ Module Functions_M
     End Sub
 
 
-    Sub Импорт(Optional tumblr As Boolean = False)
+    Sub Импорт(Optional loadAll As Boolean = False)
 
         Dim flFinded As Boolean = False
 
@@ -199,10 +199,10 @@ Module Functions_M
 
         Dim cntRow As Integer = 0
 
-        Dim listCodWhereTumb As New List(Of String)
-        listCodWhereTumb.Add("TB2.КодОЗУ = TBL.КодОЗУ AND TB2.КодЛесничества = TBL.КодЛесничества AND TB2.КодСубъектаРФ = TBL.КодСубъектаРФ")
-        listCodWhereTumb.Add("TB2.КодКЗ = TBL.КодКЗ AND TB2.КодОЗУ = TBL.КодОЗУ AND TB2.КодЛесничества = TBL.КодЛесничества AND TB2.КодСубъектаРФ = TBL.КодСубъектаРФ")
-        listCodWhereTumb.Add("TB2.Квартал = TBL.Квартал AND TB2.Урочище = TBL.Урочище AND TB2.НаименованиеУчЛесничества = " & _
+        Dim listCodWhere As New List(Of String)
+        listCodWhere.Add("TB2.КодОЗУ = TBL.КодОЗУ AND TB2.КодЛесничества = TBL.КодЛесничества AND TB2.КодСубъектаРФ = TBL.КодСубъектаРФ")
+        listCodWhere.Add("TB2.КодКЗ = TBL.КодКЗ AND TB2.КодОЗУ = TBL.КодОЗУ AND TB2.КодЛесничества = TBL.КодЛесничества AND TB2.КодСубъектаРФ = TBL.КодСубъектаРФ")
+        listCodWhere.Add("TB2.Квартал = TBL.Квартал AND TB2.Урочище = TBL.Урочище AND TB2.НаименованиеУчЛесничества = " & _
                 "TBL.НаименованиеУчЛесничества AND TB2.КодКЗ = TBL.КодКЗ AND TB2.КодОЗУ = TBL.КодОЗУ AND TB2.КодЛесничества = " & _
                 "TBL.КодЛесничества AND TB2.КодСубъектаРФ = TBL.КодСубъектаРФ")
 
@@ -267,11 +267,11 @@ Module Functions_M
                     Try
                         For Each tableS In listTablesMain
                             cntRow = 0
-                            If tumblr Then
+                            If loadAll Then
                                 ' The 13th character of a table name such as Данные_6ГЛР_2_ЦНЛесов
                                 ' is its digit, so tables 1, 2 and 3 pick key lists 0, 1 and 2. A
                                 ' name without a digit 1–3 in that position fails here.
-                                com.CommandText = String.Format(sqlInsert, tableS, fileStr, listCodWhereTumb.Item(Mid(tableS, 13, 1) - 1))
+                                com.CommandText = String.Format(sqlInsert, tableS, fileStr, listCodWhere.Item(Mid(tableS, 13, 1) - 1))
                                 com.ExecuteNonQuery()
 
                             Else
@@ -401,8 +401,8 @@ Module Functions_M
 
                     cntRow = 0
 
-                    For Each тт In listTablesMain
-                        command.CommandText = String.Format("SELECT Count(КодСубъектаРФ) AS [Cnt] FROM {0};", тт)
+                    For Each tableS In listTablesMain
+                        command.CommandText = String.Format("SELECT Count(КодСубъектаРФ) AS [Cnt] FROM {0};", tableS)
                         dataReader = command.ExecuteReader()
                         While dataReader.Read()
                             cntRow = cntRow + dataReader(0)
@@ -428,15 +428,15 @@ Module Functions_M
     End Function
 
     ''' <summary>
-    ''' Param True appends and False overwrites. Text is written in code page 1251. Failures are
+    ''' append True appends and False overwrites. Text is written in code page 1251. Failures are
     ''' ignored so that logging never stops an import.
     ''' </summary>
-    Public Sub WriterTXT(ByRef nameFile As String, ByRef strNew As String, Optional Param As Boolean = True)
+    Public Sub WriterTXT(ByRef nameFile As String, ByRef strNew As String, Optional append As Boolean = True)
         Try
             If Not File.Exists(nameFile) Then
                 File.Create(nameFile).Dispose()
             End If
-            Using sw As StreamWriter = New StreamWriter(nameFile, Param, Encoding.GetEncoding(1251))
+            Using sw As StreamWriter = New StreamWriter(nameFile, append, Encoding.GetEncoding(1251))
                 sw.WriteLine(strNew)
                 sw.Dispose()
                 sw.Close()
@@ -472,8 +472,8 @@ Module Functions_M
         comGlobal.Transaction = myTrans
 
         Try
-            For Each stika In listTablesMain
-                comGlobal.CommandText = String.Format("DELETE * FROM {0}", stika)
+            For Each tableS In listTablesMain
+                comGlobal.CommandText = String.Format("DELETE * FROM {0}", tableS)
                 comGlobal.ExecuteNonQuery()
             Next
 

@@ -17,7 +17,7 @@ Module L_Reports
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
             Dim myOleCmd As New OleDbCommand
             myOleCmd.Connection = Settings.connect
-            Dim oSL As String = ""
+            Dim osl As String = ""
             Dim ЧислоЗУ As Integer = 17 'выбор строки вставки
 
             Dim kolL As Integer = 1 'счетчик
@@ -78,7 +78,7 @@ Module L_Reports
             ' Row budget is one row per distinct (forestry, ОЗУ) pair, counted here, plus two per
             ' forestry (heading and total), counted by the next query. For example, 2 forestries
             ' with 3 pairs between them give 3 + 2*2 = 7.
-            oSL = "SELECT " & "DISTINCT Данные_6ГЛР_3_Местоположение.КодЛесничества, Данные_6ГЛР_3_Местоположение.КодОЗУ " & " FROM Данные_6ГЛР_3_Местоположение " & " WHERE (((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
+            osl = "SELECT " & "DISTINCT Данные_6ГЛР_3_Местоположение.КодЛесничества, Данные_6ГЛР_3_Местоположение.КодОЗУ " & " FROM Данные_6ГЛР_3_Местоположение " & " WHERE (((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "'));"
             myOleCmd = New OleDbCommand(osl, Settings.connect)
             reader1 = myOleCmd.ExecuteReader
             While reader1.Read = True
@@ -88,7 +88,7 @@ Module L_Reports
 
             ' This query text stays in osl and is run again below to drive the fill loop. The
             ' count and the loop therefore see the same forestries, in name order.
-            oSL = "SELECT " & "DISTINCT Данные_6ГЛР_3_Местоположение.КодЛесничества, Словарь_Лесничеств.НаименованиеЛесничества " & " FROM Данные_6ГЛР_3_Местоположение " & " INNER JOIN Словарь_Лесничеств ON (Данные_6ГЛР_3_Местоположение.КодЛесничества = Словарь_Лесничеств.КодЛесничества)" & " AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ)" & " WHERE (((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "')) order by Словарь_Лесничеств.НаименованиеЛесничества;"
+            osl = "SELECT " & "DISTINCT Данные_6ГЛР_3_Местоположение.КодЛесничества, Словарь_Лесничеств.НаименованиеЛесничества " & " FROM Данные_6ГЛР_3_Местоположение " & " INNER JOIN Словарь_Лесничеств ON (Данные_6ГЛР_3_Местоположение.КодЛесничества = Словарь_Лесничеств.КодЛесничества)" & " AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ)" & " WHERE (((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='" & SqlText(mySub) & "')) order by Словарь_Лесничеств.НаименованиеЛесничества;"
             myOleCmd = New OleDbCommand(osl, Settings.connect)
             reader1 = myOleCmd.ExecuteReader
             While reader1.Read = True
@@ -158,16 +158,16 @@ Module L_Reports
             Settings.myWB = Nothing
             myV.Close()
 
-            ' Excel is quit before KillKillEXCEL runs.
+            ' Excel is quit before KillEXCEL runs.
             objApp2.quit
             objApp2 = Nothing
-            KillKillEXCEL()
+            KillEXCEL()
             Settings.connect.Close()
         Catch ex As Exception
             Settings.connect.Close()
             myV.Close()
             MsgBox(ex.Message)
-            KillKillEXCEL()
+            KillEXCEL()
         End Try
     End Sub
     ''' <summary>
@@ -179,7 +179,7 @@ Module L_Reports
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
             Dim myOleCmd As New OleDbCommand
             myOleCmd.Connection = Settings.connect
-            Dim oSL As String = ""
+            Dim osl As String = ""
             Dim ЧислоЗУ As Integer = 12 'выбор строки вставки
             Dim kolL As Integer = 1 'счетчик
             Dim chast_name_3 As String
@@ -217,8 +217,8 @@ Module L_Reports
             Settings.myWS.cells(5, 4).value = chast_name_S
             ' The previous-period table is named by the year before codeYear: a codeYear of N
             ' reads Данные_6ГЛР_3_Местоположение_ followed by N - 1.
-            Dim MyYярГЛР As String = Settings.codeYear - 1
-            Dim TNameTableAccess As String = String.Format("Данные_6ГЛР_3_Местоположение_{0}", MyYярГЛР)
+            Dim prevYear As String = Settings.codeYear - 1
+            Dim TNameTableAccess As String = String.Format("Данные_6ГЛР_3_Местоположение_{0}", prevYear)
             Dim strSQL2 As String = String.Format("SELECT distinct D1.КодСубъектаРФ, D1.КодЛесничества, D1.КодОЗУ " & _
                                                      "FROM {1} AS D1 where D1.КодСубъектаРФ='{0}' " & _
                               "UNION SELECT distinct D.КодСубъектаРФ, D.КодЛесничества, D.КодОЗУ " & _
@@ -266,7 +266,7 @@ Module L_Reports
             ОчиститьТаблицы("Данные_6ГЛР_3_Местоположение_пп")
             objApp2.quit
             objApp2 = Nothing
-            KillKillEXCEL()
+            KillEXCEL()
             Settings.connect.Close()
             MsgBox("Файл сохранён в папку " & IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & DateAndTime.Year(Now) & "_" & DateAndTime.Month(Now) & "_" & DateAndTime.Day(Now))
             'Диалоговое окно и открытие папки с файлами
@@ -274,7 +274,7 @@ Module L_Reports
         Catch ex As Exception
             Settings.connect.Close()
             MsgBox(ex.Message)
-            KillKillEXCEL()
+            KillEXCEL()
         End Try
     End Sub
     ''' <summary>
@@ -286,7 +286,7 @@ Module L_Reports
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
             Dim myOleCmd As New OleDbCommand
             myOleCmd.Connection = Settings.connect
-            Dim oSL As String = ""
+            Dim osl As String = ""
             Dim ЧислоЗУ As Integer = 4 'выбор строки вставки
             Dim kolL As Integer = 1 'счетчик
             Dim chast_name_3 As String
@@ -351,25 +351,25 @@ Module L_Reports
 
             objApp2.quit
             objApp2 = Nothing
-            KillKillEXCEL()
+            KillEXCEL()
             Settings.connect.Close()
             MsgBox("Файл сохранён в папку " & IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & DateAndTime.Year(Now) & "_" & DateAndTime.Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             Settings.connect.Close()
             MsgBox(ex.Message)
-            KillKillEXCEL()
+            KillEXCEL()
         End Try
     End Sub
     'ФОРМИРОВАНИЕ ФАЙЛА ОШИБОК НАУМЕЕНОВАНИЯ ЛЕСНИЧЕСТВ В РАЗРЕЗЕ СУБЪЕКТОВ РФ
     Public Sub n_Контроль_6_ошибки(ByVal mySub As String)
         Using bd As New OleDbConnection(Settings.connectionStringJET)
             bd.Open()
-            Dim oldOzu As String = ""
-            Dim kodOZuTekush As String
-            kodOZuTekush = String.Format("SELECT Словарь_Лесничеств.НаименованиеЛесничества, Сл_ОЗУ.НаименованиеОЗУ, Сп_КатегорииЗемель.НаименованиеКЗ, Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, Данные_6ГЛР_3_Местоположение.Урочище, Данные_6ГЛР_3_Местоположение.Квартал, Данные_6ГЛР_3_Местоположение.Выделы, Данные_ошибки_выделы.Выделы, Данные_6ГЛР_3_Местоположение.Площадь, Данные_ошибки_выделы.Площадь FROM (((Данные_6ГЛР_3_Местоположение INNER JOIN Данные_ошибки_выделы ON (Данные_6ГЛР_3_Местоположение.Квартал = Данные_ошибки_выделы.Квартал) AND (Данные_6ГЛР_3_Местоположение.Урочище = Данные_ошибки_выделы.Урочище) AND (Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества = Данные_ошибки_выделы.НаименованиеУчЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодКЗ = Данные_ошибки_выделы.КодКЗ) AND (Данные_6ГЛР_3_Местоположение.КодОЗУ = Данные_ошибки_выделы.КодОЗУ) AND (Данные_6ГЛР_3_Местоположение.КодЛесничества = Данные_ошибки_выделы.КодЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Данные_ошибки_выделы.КодСубъектаРФ)) INNER JOIN Словарь_Лесничеств ON (Данные_6ГЛР_3_Местоположение.КодЛесничества = Словарь_Лесничеств.КодЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ)) INNER JOIN Сл_ОЗУ ON Данные_6ГЛР_3_Местоположение.КодОЗУ = Сл_ОЗУ.КодОЗУ) INNER JOIN Сп_КатегорииЗемель ON Данные_6ГЛР_3_Местоположение.КодКЗ = Сп_КатегорииЗемель.КодКЗ " & _
+            Dim oldLesn As String = ""
+            Dim strSQL As String
+            strSQL = String.Format("SELECT Словарь_Лесничеств.НаименованиеЛесничества, Сл_ОЗУ.НаименованиеОЗУ, Сп_КатегорииЗемель.НаименованиеКЗ, Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества, Данные_6ГЛР_3_Местоположение.Урочище, Данные_6ГЛР_3_Местоположение.Квартал, Данные_6ГЛР_3_Местоположение.Выделы, Данные_ошибки_выделы.Выделы, Данные_6ГЛР_3_Местоположение.Площадь, Данные_ошибки_выделы.Площадь FROM (((Данные_6ГЛР_3_Местоположение INNER JOIN Данные_ошибки_выделы ON (Данные_6ГЛР_3_Местоположение.Квартал = Данные_ошибки_выделы.Квартал) AND (Данные_6ГЛР_3_Местоположение.Урочище = Данные_ошибки_выделы.Урочище) AND (Данные_6ГЛР_3_Местоположение.НаименованиеУчЛесничества = Данные_ошибки_выделы.НаименованиеУчЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодКЗ = Данные_ошибки_выделы.КодКЗ) AND (Данные_6ГЛР_3_Местоположение.КодОЗУ = Данные_ошибки_выделы.КодОЗУ) AND (Данные_6ГЛР_3_Местоположение.КодЛесничества = Данные_ошибки_выделы.КодЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Данные_ошибки_выделы.КодСубъектаРФ)) INNER JOIN Словарь_Лесничеств ON (Данные_6ГЛР_3_Местоположение.КодЛесничества = Словарь_Лесничеств.КодЛесничества) AND (Данные_6ГЛР_3_Местоположение.КодСубъектаРФ = Словарь_Лесничеств.КодСубъектаРФ)) INNER JOIN Сл_ОЗУ ON Данные_6ГЛР_3_Местоположение.КодОЗУ = Сл_ОЗУ.КодОЗУ) INNER JOIN Сп_КатегорииЗемель ON Данные_6ГЛР_3_Местоположение.КодКЗ = Сп_КатегорииЗемель.КодКЗ " & _
                                 " WHERE (((Данные_6ГЛР_3_Местоположение.КодСубъектаРФ)='{0}'));", SqlText(mySub))
             Dim outMsgErr As String = "В ОЗУ '{0}' категория земель '{1}' выделы с ошибкой '{2}', новые выделы '{3}' ."
-            Dim myCmd As New OleDb.OleDbCommand(kodOZuTekush, bd)
+            Dim myCmd As New OleDb.OleDbCommand(strSQL, bd)
             Dim myReader As OleDbDataReader = myCmd.ExecuteReader
 
             ' When the log exists, a Notepad process whose window title names the log is killed.
@@ -396,8 +396,8 @@ Module L_Reports
                 ' A forestry heading, set off by blank lines, is written whenever column 0
                 ' changes. The query has no ORDER BY, so grouping follows the order in which the
                 ' rows arrive.
-                If oldOzu <> myReader(0).ToString Then
-                    oldOzu = myReader(0).ToString
+                If oldLesn <> myReader(0).ToString Then
+                    oldLesn = myReader(0).ToString
                     WriterTXT(Settings.fileErrors, "", True)
                     WriterTXT(Settings.fileErrors, myReader(0).ToString.ToUpper, True)
                     WriterTXT(Settings.fileErrors, "", True)
@@ -459,7 +459,7 @@ Module L_Reports
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
             Dim myOleCmd As New OleDbCommand
             myOleCmd.Connection = Settings.connect
-            Dim oSL As String = ""
+            Dim osl As String = ""
             Dim ЧислоЗУ As Integer = 17 'выбор строки вставки
             Dim kolL As Integer = 1 'счетчик
             Dim chast_name_3 As String
@@ -706,14 +706,14 @@ Module L_Reports
             objApp2.quit
             objApp2 = Nothing
 
-            KillKillEXCEL()
+            KillEXCEL()
             Settings.connect.Close()
             MsgBox("Файлы сохранены в папку " & IO.Directory.GetCurrentDirectory() & "\Выходные_документы\" & DateAndTime.Year(Now) & "_" & DateAndTime.Month(Now) & "_" & DateAndTime.Day(Now))
         Catch ex As Exception
             Settings.connect.Close()
             myV.Close()
             MsgBox(ex.Message)
-            KillKillEXCEL()
+            KillEXCEL()
         End Try
     End Sub
 

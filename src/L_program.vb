@@ -268,7 +268,7 @@ Module L_program
         End If
     End Sub
 
-    Sub KillKillEXCEL() 
+    Sub KillEXCEL() 
         Dim processes() As System.Diagnostics.Process
 
         ' This ends every process named Excel, including ones this program did not start.

@@ -37,13 +37,13 @@ Public Class cnt_1_AllOZU
     Dim lstOZU As System.Collections.ObjectModel.ObservableCollection(Of OZU)
 
     Public Sub New(__parentMe As WindowMain)
-        Dim e As String = "КодСубъектаРФ='{0}'" + IIf(codeLesn <> "*", "AND КодЛесничества='{1}'", "")
+        Dim strFilter As String = "КодСубъектаРФ='{0}'" + IIf(codeLesn <> "*", "AND КодЛесничества='{1}'", "")
         InitializeComponent()
         parentMe = __parentMe
         Try
             ' CopyToDataTable throws when no district matches. The catch then shows the message
             ' and leaves the combo box empty.
-            dt = ds.Tables("Словарь_Лесничеств").Select(String.Format(e, codeSubj, codeLesn)).CopyToDataTable
+            dt = ds.Tables("Словарь_Лесничеств").Select(String.Format(strFilter, codeSubj, codeLesn)).CopyToDataTable
             cmbLes.DataContext = dt.DefaultView
             ' Removes the ОЗУ left without any location; updateData closes the connection it leaves.
             m_УдалитьПустышки()

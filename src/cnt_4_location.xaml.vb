@@ -72,23 +72,23 @@ Partial Public Class cnt_4_Location
             dt = New DataTable("tmpU")
             da.Fill(dt)
 
-            cmbUroch.DataContext = dt.DefaultView
+            cmbUchLes.DataContext = dt.DefaultView
 
             ' For a new record the district forestry comes from nameUcLn unless that is "Все" or
             ' empty, in which case the first entry is used. An edited record shows its stored
             ' name.
             If nameUch = "" Then
                 If nameUcLn <> "Все" And nameUcLn <> "" Then
-                    cmbUroch.SelectedValue = nameUcLn
+                    cmbUchLes.SelectedValue = nameUcLn
                 Else
-                    cmbUroch.SelectedIndex = 0
+                    cmbUchLes.SelectedIndex = 0
                 End If
             Else
-                cmbUroch.SelectedValue = nameUch
+                cmbUchLes.SelectedValue = nameUch
             End If
 
             ' When the list is filtered to one district forestry, the choice is locked to it.
-            If nameUcLn <> "Все" And nameUcLn <> "" Then cmbUroch.IsEnabled = False
+            If nameUcLn <> "Все" And nameUcLn <> "" Then cmbUchLes.IsEnabled = False
 
             Me.DataContext = mLoc
 
@@ -126,7 +126,7 @@ Partial Public Class cnt_4_Location
 
             ' Column 0 of the selected row is the district forestry name. If nothing is selected,
             ' the exception is shown by the Catch below.
-            Dim uchLes As String = cmbUroch.SelectedItem(0).ToString()
+            Dim uchLes As String = cmbUchLes.SelectedItem(0).ToString()
 
             Dim Uro As String = Trim(txtUrochishe.Text.ToString())
             Dim kvart As String = Trim(txtKvartal.Text.ToString().Replace(" ", ""))
@@ -375,15 +375,14 @@ Partial Public Class cnt_4_Location
         Try
             Dim txtCh As TextBox = CType(sender, TextBox)
             Console.WriteLine(e.Key)
-            ' eng is True only when the input language is ru-RU.
-            Dim eng As Boolean = System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage.TextInfo.CultureName = "ru-RU"
+            Dim rus As Boolean = System.Windows.Input.InputLanguageManager.Current.CurrentInputLanguage.TextInfo.CultureName = "ru-RU"
 
             ' On the Russian layout the N key types "т", so "нет" cannot be typed by hand and the
             ' field is cleared instead.
             If Trim(txtCh.Text.ToString()) = "не" And e.Key = Key.N Then
                 e.Handled = True
                 txtCh.Text = ""
-            ElseIf (e.Key = Key.Oem4 Or e.Key = Key.Oem6) And Not eng Then
+            ElseIf (e.Key = Key.Oem4 Or e.Key = Key.Oem6) And Not rus Then
                 e.Handled = True
             End If
 
