@@ -17,7 +17,7 @@ Module Functions_M
             Dim comGlobal As New OleDb.OleDbCommand
             comGlobal.Connection = connect
 
-            Dim da As New OleDb.OleDbDataAdapter
+            Dim da As OleDb.OleDbDataAdapter
             If listDictName.Count = listDictQuer.Count Then
                 For i = 0 To listDictName.Count - 1
                     comGlobal.CommandText = listDictQuer.Item(i)
@@ -126,8 +126,8 @@ Module Functions_M
             ' A folder with the archive's name would make the copy below fail, so the user is
             ' asked to remove it.
             If Directory.Exists(nameFileArchFull) Then
-                Dim str = "В папке АрхивыДляПересылки есть ПАПКА с именем " + nameFileArchFull + Chr(13) +
-                    Chr(10) + "Удалите ее и снова попробуйте создать архив для пересылки"
+                Dim str = "В папке АрхивыДляПересылки есть ПАПКА с именем " + nameFileArchFull + vbCrLf +
+                    "Удалите ее и снова попробуйте создать архив для пересылки"
                 MsgBox(str, MsgBoxStyle.Exclamation, "Ошибка")
                 Return
             End If
@@ -139,12 +139,12 @@ Module Functions_M
 
             File.Delete(nameFileArchFull)
 
-            MsgBox("Создан транспортный файл " + nameFileArchFull + ".zip" + Chr(13) + Chr(10) + _
+            MsgBox("Создан транспортный файл " + nameFileArchFull + ".zip" + vbCrLf + _
                    " и помещен в папку АрхивыДляПересылки", MsgBoxStyle.Information, "Выполнено")
 
 
         Catch ex As Exception
-            MsgBox("Ошибка при создании транспортного файла!" + Chr(13) + Chr(10) + ex.Message, _
+            MsgBox("Ошибка при создании транспортного файла!" + vbCrLf + ex.Message, _
                    MsgBoxStyle.Exclamation, "Ошибка")
         Finally
             Mouse.OverrideCursor = Nothing
@@ -215,7 +215,7 @@ Module Functions_M
         Try
             ' Only files ending in ".mdb" are taken. The match is case-sensitive, so ".MDB" is
             ' skipped.
-            listFile = Directory.EnumerateFiles(pathЗагрузки).Select(Function(file) file).Where(Function(file) file.ToString.EndsWith(".mdb")).ToList
+            listFile = Directory.EnumerateFiles(pathЗагрузки).Where(Function(file) file.EndsWith(".mdb")).ToList
             If listFile.Count = 0 Then Throw New Exception("В папке Загрузка нет БД 6 ГЛР для импорта.")
             cntFile = listFile.Count()
 
@@ -338,17 +338,15 @@ Module Functions_M
                 cntFile = com.ExecuteNonQuery
             End If
 
-            MsgBox("Готово. " + Chr(13) + Chr(10) + "Подробности загрузки смотрите в файле ПротоколЗагрузки.txt", MsgBoxStyle.Information, "Загрузка")
+            MsgBox("Готово. " + vbCrLf + "Подробности загрузки смотрите в файле ПротоколЗагрузки.txt", MsgBoxStyle.Information, "Загрузка")
         Catch ex As Exception
-            MsgBox("Ошибка Импорт 6 ГЛР: " + Chr(13) + Chr(10) + ex.Message, MsgBoxStyle.Exclamation, "Oшибка")
+            MsgBox("Ошибка Импорт 6 ГЛР: " + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Oшибка")
         Finally
             ' The log is opened in its associated program even after an error, so the user always
             ' sees it.
             Process.Start(fileProcolLoad)
             connect.Close()
         End Try
-
-        Return
 
     End Sub
 
@@ -362,7 +360,6 @@ Module Functions_M
             Dim cntTableCur As Integer = listTablesMain.Count
             Dim cntRow As Integer
             Dim codeBDC As String
-            Dim conStrJET As String = Settings.conStrJET
 
             ' conStrJET must contain a {0} placeholder for the file path.
             Dim connectCur As New OleDbConnection(String.Format(conStrJET, nameFile))
@@ -416,7 +413,7 @@ Module Functions_M
 
                     connectCur.Close()
                 Catch ex As Exception
-                    Return "Ошибка при проверке БД " + nameFile + Chr(13) + Chr(10) + ex.Message
+                    Return "Ошибка при проверке БД " + nameFile + vbCrLf + ex.Message
                 End Try
             End Using
 
@@ -438,8 +435,6 @@ Module Functions_M
             End If
             Using sw As StreamWriter = New StreamWriter(nameFile, append, Encoding.GetEncoding(1251))
                 sw.WriteLine(strNew)
-                sw.Dispose()
-                sw.Close()
             End Using
         Catch ex As Exception
 
@@ -448,13 +443,9 @@ Module Functions_M
 
     Function convertDate(ByVal curDate As String) As String
 
-        Dim s As String = ""
-
         ' Jet date literals are month-first, whatever the current culture, so the parts are
         ' reordered into #M/D/YYYY#.
-        s = String.Format("#{0}/{1}/{2}#", Month(curDate), Day(curDate), Year(curDate))
-
-        Return s
+        Return String.Format("#{0}/{1}/{2}#", Month(curDate), Day(curDate), Year(curDate))
 
     End Function
 

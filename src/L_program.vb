@@ -21,7 +21,6 @@ Module L_program
                 col_ = rdr_.Item(kol)
             Loop
             connect.Close()
-            Get_Column = col_
 
         Catch ex As Exception
             connect.Close()
@@ -222,7 +221,7 @@ Module L_program
         ' OLE DB parameters are positional, so the single "?" in the HAVING clause takes mySub.
         ' The table name comes into the text through String.Format because a parameter cannot
         ' stand for a table name.
-        cmd2.CommandText = String.Format("INSERT INTO Данные_6ГЛР_3_Местоположение_пп " & str_table)
+        cmd2.CommandText = "INSERT INTO Данные_6ГЛР_3_Местоположение_пп " & str_table
         cmd2.Parameters.AddWithValue("?", mySub)
         cmd2.ExecuteNonQuery()
 
@@ -315,7 +314,6 @@ Module L_program
 
             Dim file_write As String = "БД 6 ГЛР 2.2 Ленинградская область Все 2019.mdb"
             Dim connStr As String = String.Format(str_Conn, file_write)
-            Dim str_Num_coord As String
             Dim str_Coord As String
             Dim all_Площадь As Decimal
 
@@ -327,8 +325,6 @@ Module L_program
             connectionString_ = connStr 'присваиваем строку чтения данных
 
             Dim cmd1 As OleDbCommand
-            cmd1 = New OleDbCommand()
-            cmd1.Connection = conn1
 
             SQLquery = "SELECT distinct Данные_6ГЛР_3_Местоположение_Кварталы.КодСубъектаРФ, " & _
                        "Данные_6ГЛР_3_Местоположение_Кварталы.КодЛесничества, " & _

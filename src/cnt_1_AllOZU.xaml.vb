@@ -107,10 +107,7 @@ Public Class cnt_1_AllOZU
                                        }).ToList
                                    }
 
-            Dim lstOZU1 = New System.Collections.ObjectModel.ObservableCollection(Of OZU)(res.ToList)
-            dtGridMain.DataContext = lstOZU1
-
-            Exit Try
+            dtGridMain.DataContext = New System.Collections.ObjectModel.ObservableCollection(Of OZU)(res.ToList)
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Error")
         Finally
@@ -142,8 +139,6 @@ Public Class cnt_1_AllOZU
                 updateData(cmbLes.SelectedItem(1))
 
             End If
-
-            Exit Try
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Error")
         Finally
@@ -170,8 +165,6 @@ Public Class cnt_1_AllOZU
                 Mouse.OverrideCursor = System.Windows.Input.Cursors.Wait
                 parentMe.contentCntl.Content = cnt
             End If
-      
-            Exit Try
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Error")
         Finally

@@ -52,7 +52,7 @@ Public Class cnt_1_ImportExport
     Private Sub loadData()
         Try
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
-            Dim cmd2 As New OleDbCommand(String.Format(queryLes), Settings.connect)
+            Dim cmd2 As New OleDbCommand(queryLes, Settings.connect)
             Dim datapr2 As New OleDbDataAdapter(cmd2)
             Dim DT2 As New DataTable("tmpM")
             datapr2.Fill(DT2)

@@ -13,7 +13,7 @@ Public Class cnt_1_ReviewOZU
 
             ' Добавьте все инициализирующие действия после вызова InitializeComponent().
             If Settings.connect.State <> ConnectionState.Open Then Settings.connect.Open()
-            Dim cmd As New OleDbCommand(String.Format(QUERY), Settings.connect)
+            Dim cmd As New OleDbCommand(QUERY, Settings.connect)
             Dim datapr As New OleDbDataAdapter(cmd)
             DT = New DataTable("tmpM")
 

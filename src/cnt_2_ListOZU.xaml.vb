@@ -66,7 +66,7 @@ Class cnt_2_ListOZU
             ' OleDb ignores parameter names and binds by position, so these three must stay in the
             ' order of the ? marks: subject, forestry, OZU.
             Dim Com As New OleDbCommand(strQueryKZ, connect)
-            Com.Parameters.AddWithValue("@subj", String.Format("{0}", codeSubj))
+            Com.Parameters.AddWithValue("@subj", codeSubj)
             ' A Nothing code is sent as an empty string, so the query still runs and simply finds
             ' no rows for that code.
             Com.Parameters.AddWithValue("@les", If(cdLes, ""))

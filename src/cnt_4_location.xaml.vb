@@ -128,10 +128,10 @@ Partial Public Class cnt_4_Location
             ' the exception is shown by the Catch below.
             Dim uchLes As String = cmbUchLes.SelectedItem(0).ToString()
 
-            Dim Uro As String = Trim(txtUrochishe.Text.ToString())
-            Dim kvart As String = Trim(txtKvartal.Text.ToString().Replace(" ", ""))
-            Dim vyd As String = Trim(txtVydel.Text.ToString().Replace(" ", ""))
-            Dim pl As String = Trim(txtPlot.Text.ToString())
+            Dim Uro As String = Trim(txtUrochishe.Text)
+            Dim kvart As String = Trim(txtKvartal.Text.Replace(" ", ""))
+            Dim vyd As String = Trim(txtVydel.Text.Replace(" ", ""))
+            Dim pl As String = Trim(txtPlot.Text)
             Dim plD As Decimal = 0
 
             ' Trailing commas and hyphens are stripped so the list ends on a number, e.g. "1,2-5,"
@@ -141,7 +141,7 @@ Partial Public Class cnt_4_Location
             End While
             Me.txtVydel.Text = vyd
 
-            Dim plS As String = pl.ToString()
+            Dim plS As String = pl
             ' The separator is switched to the current culture's one before parsing, e.g. "2.5"
             ' becomes "2,5" when the culture uses a comma.
             Dim str1 As String = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
@@ -264,8 +264,7 @@ Partial Public Class cnt_4_Location
 
     Private Sub onBack(sender As Object, e As RoutedEventArgs)
         ' Going back saves nothing and shows the same list instance that opened this screen.
-        Dim cnt As cnt_2_ListOZU = mother
-        parentMe.contentCntl.Content = cnt
+        parentMe.contentCntl.Content = mother
     End Sub
 
     Private Sub OnKeyDown_Kvartal(sender As Object, e As System.Windows.Input.KeyEventArgs)
@@ -292,7 +291,7 @@ Partial Public Class cnt_4_Location
         End If
 
         If cntrl.Text.Length > 0 Then
-            If (e.Text = "," Or e.Text = "-") And cntrl.Text.ToString().Last().ToString() = e.Text Then
+            If (e.Text = "," Or e.Text = "-") And cntrl.Text.Last() = e.Text Then
                 e.Handled = True
             End If
         End If
@@ -311,21 +310,21 @@ Partial Public Class cnt_4_Location
         End If
 
         If cntrl.Text.Length > 0 Then
-            If (e.Text = "," Or e.Text = "-") And cntrl.Text.ToString().Last().ToString() = e.Text Then
+            If (e.Text = "," Or e.Text = "-") And cntrl.Text.Last() = e.Text Then
                 e.Handled = True
             End If
         End If
 
         If cntrl.Text.Length > 0 Then
             ' Two separators in a row are rejected, e.g. "3," followed by "-".
-            If (e.Text = "," Or e.Text = "-") And (cntrl.Text.ToString().Last().ToString() = "," Or cntrl.Text.ToString().Last().ToString() = "-") Then
+            If (e.Text = "," Or e.Text = "-") And (cntrl.Text.Last() = "," Or cntrl.Text.Last() = "-") Then
                 e.Handled = True
             End If
         End If
 
         If cntrl.Text.Length > 0 Then
             ' A number after a separator may not start with 0, so "1,05" cannot be typed.
-            If e.Text = "0" And (cntrl.Text.ToString().Last().ToString() = "," Or cntrl.Text.ToString().Last().ToString() = "-") Then
+            If e.Text = "0" And (cntrl.Text.Last() = "," Or cntrl.Text.Last() = "-") Then
                 e.Handled = True
             End If
         End If
@@ -351,7 +350,7 @@ Partial Public Class cnt_4_Location
         Try
             Dim tb As TextBox = CType(sender, TextBox)
 
-            Dim cont As String = tb.Text.ToString()
+            Dim cont As String = tb.Text
 
             Dim str1 As String = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
             If str1 = "." Then
@@ -379,7 +378,7 @@ Partial Public Class cnt_4_Location
 
             ' On the Russian layout the N key types "т", so "нет" cannot be typed by hand and the
             ' field is cleared instead.
-            If Trim(txtCh.Text.ToString()) = "не" And e.Key = Key.N Then
+            If Trim(txtCh.Text) = "не" And e.Key = Key.N Then
                 e.Handled = True
                 txtCh.Text = ""
             ElseIf (e.Key = Key.Oem4 Or e.Key = Key.Oem6) And Not rus Then
