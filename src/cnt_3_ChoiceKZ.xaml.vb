@@ -113,11 +113,11 @@ Public Class cnt_3_ChoiceKZ
                 ' A new record continues to the location step. An edit returns to the list
                 ' scrolled to the top.
                 If cdKZ = "" Then 'новая запись
-                    Dim sender3 As New cnt_4_Location(parentMe, mother, cdLes, cdOZU, nmOZU, cmbKZ.SelectedItem(0).ToString, tmpNameKZ, "", "", "", "", 0D)
-                    parentMe.contentCntl.Content = sender3
+                    Dim cnt As New cnt_4_Location(parentMe, mother, cdLes, cdOZU, nmOZU, cmbKZ.SelectedItem(0).ToString, tmpNameKZ, "", "", "", "", 0D)
+                    parentMe.contentCntl.Content = cnt
                 Else 'существующая запись
-                    Dim sender2 As New cnt_2_ListOZU(parentMe, cdLes, cdOZU, nmOZU, 0)
-                    parentMe.contentCntl.Content = sender2
+                    Dim cnt As New cnt_2_ListOZU(parentMe, cdLes, cdOZU, nmOZU, 0)
+                    parentMe.contentCntl.Content = cnt
                 End If
 
             End If
@@ -135,7 +135,7 @@ Public Class cnt_3_ChoiceKZ
 
     Private Sub onBack(sender As Object, e As RoutedEventArgs)
         ' Returns to the list at the scroll position it had before.
-        Dim sender2 As New cnt_2_ListOZU(parentMe, cdLes, cdOZU, nmOZU, mother.scrollPosition)
-        parentMe.contentCntl.Content = sender2
+        Dim cnt As New cnt_2_ListOZU(parentMe, cdLes, cdOZU, nmOZU, mother.scrollPosition)
+        parentMe.contentCntl.Content = cnt
     End Sub
 End Class

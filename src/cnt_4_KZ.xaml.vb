@@ -106,12 +106,12 @@ Public Class cnt_4_KZ
                 ' three parts and no row is deleted.
                 If result.Count = 3 Then
                     Dim lis = result(0)
-                    Dim kvar = result(1)
-                    Dim uroch = result(2)
+                    Dim uroch = result(1)
+                    Dim kvar = result(2)
 
                     ' OleDb binds "?" by position, so the parts go in the order they appear in Id,
                     ' which matches the WHERE clause.
-                    Dim comm As OleDb.OleDbCommand = createCommand(strQueryDel, Settings.codeSubj, cdLes, cdOZU, cdKZ, lis, kvar, uroch)
+                    Dim comm As OleDb.OleDbCommand = createCommand(strQueryDel, Settings.codeSubj, cdLes, cdOZU, cdKZ, lis, uroch, kvar)
 
                     comm.ExecuteNonQuery()
                     ' updateData closes the shared connection in its own Finally, so nothing may
